@@ -45,6 +45,12 @@ Public Class Service1Tests
         Return If(File.Exists(exitLog), File.ReadAllText(exitLog), "")
     End Function
 
+    Private Sub WriteLicence(ByVal licence As String)
+        Directory.CreateDirectory(Path.Combine(folder, "config"))
+        File.WriteAllText(Path.Combine(folder, "config", "licence.ezi"), licence)
+        File.WriteAllText(Path.Combine(folder, "config", "user.ezi"), "name" & vbCrLf & "me@mail")
+    End Sub
+
     <Test>
     Public Sub StartCreatesTheFolderAndAnEmptyLog()
         StartService()
@@ -65,9 +71,7 @@ Public Class Service1Tests
 
     <Test>
     Public Sub RepeatingScheduleOfAnUnregisteredUserIsDeletedAndRunsOnce()
-        Directory.CreateDirectory(Path.Combine(folder, "config"))
-        File.WriteAllText(Path.Combine(folder, "config", "licence.ezi"), "EnotThisMachine")
-        File.WriteAllText(Path.Combine(folder, "config", "user.ezi"), "name" & vbCrLf & "me@mail")
+        WriteLicence("EnotThisMachine")
         Dim service = StartService()
         Schedule(Now(), "s", "p")
         CallMember(service, "OnTimedEvent", New Object() {Nothing})
@@ -97,5 +101,18 @@ Public Class Service1Tests
         CallMember(service, "OnTimedEvent", New Object() {Nothing})
         Assert.That(File.ReadAllText(Path.Combine(folder, "onerror", "error.txt")), Does.Contain("Service (1) - System.IndexOutOfRangeException"))
         Assert.That(Requests(), [Is].Empty)
+    End Sub
+
+    <Test, Apartment(Threading.ApartmentState.STA)>
+    Public Sub FaultAtStartIsLogged()
+        WriteLicence("E")
+        Directory.CreateDirectory(Path.Combine(folder, "onerror"))
+        ' Closes the message box that the service shows.
+        Dim closer As New Timer With {.Interval = 100}
+        AddHandler closer.Tick, Sub() Application.OpenForms.Cast(Of Form).ToList().ForEach(Sub(box) box.Close())
+        closer.Start()
+        StartService()
+        closer.Stop()
+        Assert.That(File.ReadAllText(Path.Combine(folder, "onerror", "error.txt")), Does.Contain("Service (start) - System.IndexOutOfRangeException"))
     End Sub
 End Class
