@@ -2,15 +2,15 @@
 Public Class Service1Tests
     Private dir As String
     Private folder As String
-    Private exitLog As String
+    Private powerLog As String
 
     <SetUp>
     Public Sub SetUp()
         dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         folder = Path.Combine(dir, "ES_Shutdown_Scheduler")
-        exitLog = Path.Combine(dir, "exitwindowsex.log")
+        powerLog = Path.Combine(dir, "power.log")
         Directory.CreateDirectory(dir)
-        Environment.SetEnvironmentVariable("ESSS_EXITWINDOWSEX_LOG", exitLog)
+        Environment.SetEnvironmentVariable("ESSS_POWER_LOG", powerLog)
         ' Do not run the scheduled check while the clock turns to the next minute.
         If Date.Now.Second >= 58 Then Threading.Thread.Sleep(3000)
     End Sub
@@ -42,7 +42,7 @@ Public Class Service1Tests
     End Function
 
     Private Function Requests() As String
-        Return If(File.Exists(exitLog), File.ReadAllText(exitLog), "")
+        Return If(File.Exists(powerLog), File.ReadAllText(powerLog), "")
     End Function
 
     Private Sub WriteLicence(ByVal licence As String)
@@ -57,16 +57,16 @@ Public Class Service1Tests
         Assert.That(File.ReadAllText(Path.Combine(folder, "log.txt")), [Is].Empty)
     End Sub
 
-    <TestCase("s", "Shutdown", 5)>
-    <TestCase("r", "Restart", 6)>
-    <TestCase("h", "Hibernate", 12)>
-    Public Sub OneShotScheduleRunsOnceAtItsMinute(ByVal kind As String, ByVal word As String, ByVal flags As Integer)
+    <TestCase("s", "Shutdown", "ExitWindowsEx 5 0")>
+    <TestCase("r", "Restart", "ExitWindowsEx 6 0")>
+    <TestCase("h", "Hibernate", "SetSuspendState 1 1 0")>
+    Public Sub OneShotScheduleRunsOnceAtItsMinute(ByVal kind As String, ByVal word As String, ByVal request As String)
         Dim service = StartService()
         Schedule(Now(), kind, "1")
         CallMember(service, "OnTimedEvent", New Object() {Nothing})
         Assert.That(File.Exists(Path.Combine(folder, "time.ezi")), [Is].False)
         Assert.That(File.ReadAllText(Path.Combine(folder, "log.txt")), Does.StartWith("- " & word & " Successful @ "))
-        Assert.That(Requests(), [Is].EqualTo("ExitWindowsEx " & flags & " 0" & vbLf))
+        Assert.That(Requests(), [Is].EqualTo(request & vbLf))
     End Sub
 
     <Test>
@@ -103,16 +103,10 @@ Public Class Service1Tests
         Assert.That(Requests(), [Is].Empty)
     End Sub
 
-    <Test, Apartment(Threading.ApartmentState.STA)>
+    <Test>
     Public Sub FaultAtStartIsLogged()
         WriteLicence("E")
-        Directory.CreateDirectory(Path.Combine(folder, "onerror"))
-        ' Closes the message box that the service shows.
-        Dim closer As New Timer With {.Interval = 100}
-        AddHandler closer.Tick, Sub() Application.OpenForms.Cast(Of Form).ToList().ForEach(Sub(box) box.Close())
-        closer.Start()
         StartService()
-        closer.Stop()
         Assert.That(File.ReadAllText(Path.Combine(folder, "onerror", "error.txt")), Does.Contain("Service (start) - System.IndexOutOfRangeException"))
     End Sub
 End Class

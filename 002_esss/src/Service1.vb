@@ -69,6 +69,7 @@ Public Class Service1
     Private Declare Function LookupPrivilegeValue Lib "advapi32" Alias "LookupPrivilegeValueA" (ByVal lpSystemName As String, ByVal lpName As String, ByRef lpLuid As LUID) As Integer
     Private Declare Function AdjustTokenPrivileges Lib "advapi32" (ByVal TokenHandle As Integer, ByVal DisableAllPrivileges As Boolean, ByRef NewState As TOKEN_PRIVILEGES, ByVal BufferLength As Integer, ByRef PreviousState As TOKEN_PRIVILEGES, ByRef ReturnLength As Integer) As Integer
     Private Declare Function ExitWindowsEx Lib "user32" (ByVal shutdownType As Integer, ByVal dwReserved As Integer) As Integer
+    Private Declare Function SetSuspendState Lib "powrprof" (ByVal hibernate As Boolean, ByVal forceCritical As Boolean, ByVal disableWakeEvent As Boolean) As Boolean
     '// Sub that adjusts the current application's privilege
     Private Sub AdjustToken()
         Dim thisProcessTokenHandle As Integer
@@ -201,8 +202,9 @@ Public Class Service1
                 My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", String.Empty, False)
             End If
         Catch ex As Exception
+            My.Computer.FileSystem.CreateDirectory(path & "\ES_Shutdown_Scheduler\onerror")
             My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\onerror\error.txt", vbNewLine & "Service (start) - " & ex.ToString, True)
-            MsgBox("Exception Handled - Please contact me to fix this problem")
+            If Environment.UserInteractive Then MsgBox("Exception Handled - Please contact me to fix this problem")
         End Try
 
         'Set done to false so that the program can shutdown properly
@@ -259,7 +261,7 @@ Public Class Service1
                                     Catch ex As Exception
                                         'Silently ignore this one.
                                     End Try
-                                    ExitWindowsEx(EWX_POWEROFF Or EWX_FORCE, 0)
+                                    SetSuspendState(True, True, False)
                                 End If
                             Else
                                 If array(2) = "p" Then
@@ -297,7 +299,7 @@ Public Class Service1
                                             Catch ex As Exception
                                                 'Silently ignore this one.
                                             End Try
-                                            ExitWindowsEx(EWX_POWEROFF Or EWX_FORCE, 0)
+                                            SetSuspendState(True, True, False)
                                             done = True
                                         End If
                                     End If
