@@ -4,19 +4,20 @@
    power nothing off; they record each call and its arguments, one line a
    call, in the file named by ESSS_POWER_LOG (else on stderr), and report
    success as the real calls do. */
+#include <stdarg.h>
 #include <stdio.h>
 #include <stdlib.h>
 
-static int record(const char *call, int a, int b, int c, int count)
+static int record(const char *format, ...)
 {
     const char *name = getenv("ESSS_POWER_LOG");
     FILE *out = name ? fopen(name, "a") : stderr;
+    va_list args;
     if (out == NULL)
         return 0;
-    if (count == 2)
-        fprintf(out, "%s %d %d\n", call, a, b);
-    else
-        fprintf(out, "%s %d %d %d\n", call, a, b, c);
+    va_start(args, format);
+    vfprintf(out, format, args);
+    va_end(args);
     if (out != stderr)
         fclose(out);
     return 1;
@@ -24,10 +25,10 @@ static int record(const char *call, int a, int b, int c, int count)
 
 int ExitWindowsEx(int flags, int reserved)
 {
-    return record("ExitWindowsEx", flags, reserved, 0, 2);
+    return record("ExitWindowsEx %d %d\n", flags, reserved);
 }
 
 int SetSuspendState(int hibernate, int force, int disableWakeEvent)
 {
-    return record("SetSuspendState", hibernate, force, disableWakeEvent, 3);
+    return record("SetSuspendState %d %d %d\n", hibernate, force, disableWakeEvent);
 }
