@@ -237,7 +237,7 @@ Public Class Service1
                             If Val(array(2)) = 1 Then 'If something needs to be killed
                                 My.Computer.FileSystem.DeleteFile((path & "\ES_Shutdown_Scheduler\time.ezi"), Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.DeletePermanently)
                                 If array(1) = "s" Then
-                                    My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Shutdown Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(CDbl(Environment.TickCount / 3600000), 1, 5) & " hrs" & vbNewLine, True)
+                                    My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Shutdown Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(Environment.TickCount / 3600000, 1, 5) & " hrs" & vbNewLine, True)
                                     Try
                                         AdjustToken()
                                     Catch ex As Exception
@@ -246,7 +246,7 @@ Public Class Service1
                                     ExitWindowsEx(EWX_SHUTDOWN Or EWX_FORCE, 0)
                                 End If
                                 If array(1) = "r" Then
-                                    My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Restart Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(CDbl(Environment.TickCount / 3600000), 1, 5) & " hrs" & vbNewLine, True)
+                                    My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Restart Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(Environment.TickCount / 3600000, 1, 5) & " hrs" & vbNewLine, True)
                                     Try
                                         AdjustToken()
                                     Catch ex As Exception
@@ -255,7 +255,7 @@ Public Class Service1
                                     ExitWindowsEx(EWX_REBOOT Or EWX_FORCE, 0)
                                 End If
                                 If array(1) = "h" Then
-                                    My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Hibernate Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(CDbl(Environment.TickCount / 3600000), 1, 5) & " hrs" & vbNewLine, True)
+                                    My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Hibernate Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(Environment.TickCount / 3600000, 1, 5) & " hrs" & vbNewLine, True)
                                     Try
                                         AdjustToken()
                                     Catch ex As Exception
@@ -273,7 +273,7 @@ Public Class Service1
                                             My.Computer.FileSystem.DeleteFile((path & "\ES_Shutdown_Scheduler\time.ezi"), Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.DeletePermanently) 'Delete the current file because the user isnt registered
                                         End If
                                         If array(1) = "s" Then
-                                            My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Shutdown Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(CDbl(Environment.TickCount / 3600000), 1, 5) & " hrs" & vbNewLine, True)
+                                            My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Shutdown Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(Environment.TickCount / 3600000, 1, 5) & " hrs" & vbNewLine, True)
                                             Try
                                                 AdjustToken()
                                             Catch ex As Exception
@@ -283,7 +283,7 @@ Public Class Service1
                                             done = True
                                         End If
                                         If array(1) = "r" Then
-                                            My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Restart Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(CDbl(Environment.TickCount / 3600000), 1, 5) & " hrs" & vbNewLine, True)
+                                            My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Restart Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(Environment.TickCount / 3600000, 1, 5) & " hrs" & vbNewLine, True)
                                             Try
                                                 AdjustToken()
                                             Catch ex As Exception
@@ -293,7 +293,7 @@ Public Class Service1
                                             done = True
                                         End If
                                         If array(1) = "h" Then
-                                            My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Hibernate Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(CDbl(Environment.TickCount / 3600000), 1, 5) & " hrs" & vbNewLine, True)
+                                            My.Computer.FileSystem.WriteAllText(path & "\ES_Shutdown_Scheduler\log.txt", "- Hibernate Successful @ " & TimeOfDay & " on the " & Date.Today.Date & ", Uptime: " & Mid(Environment.TickCount / 3600000, 1, 5) & " hrs" & vbNewLine, True)
                                             Try
                                                 AdjustToken()
                                             Catch ex As Exception
